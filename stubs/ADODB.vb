@@ -1,17 +1,12 @@
-' Stand-in for the ADO library (ADODB), a Windows COM server that no registry serves: a Recordset
-' kept in memory, with only the members that Ds2Rs and a COM caller reading the result use.
+' Stand-in for ADO (ADODB), a Windows COM server that no registry serves: a Recordset kept in memory, with
+' only the members that Ds2Rs and a COM caller reading the result use.
 Namespace ADODB
 
     Public Class Recordset
-        Public ReadOnly Property Fields As Fields
+        Public ReadOnly Property Fields As New Fields(Me)
         Friend ReadOnly Records As New List(Of Object())
         Friend Position As Integer
 
-        Public Sub New()
-            Fields = New Fields(Me)
-        End Sub
-
-        ' Opens the recordset empty, with the fields appended so far.
         Public Sub Open()
             Records.Clear()
             Position = 0
@@ -22,7 +17,7 @@ Namespace ADODB
             Position = Records.Count - 1
         End Sub
 
-        ' Field values are written into the current record as they are set, so there is nothing left to save.
+        ' A field's value is written into the current record as it is set, so nothing is left to save.
         Public Sub Update()
         End Sub
 
@@ -56,7 +51,7 @@ Namespace ADODB
         End Sub
 
         Public Sub Append(ByVal name As String)
-            list.Add(New Field(recordset, name, list.Count))
+            list.Add(New Field With {.Name = name, .Recordset = recordset, .Ordinal = list.Count})
         End Sub
 
         Public ReadOnly Property Count As Integer
@@ -68,32 +63,23 @@ Namespace ADODB
         ' By position, or by name as ADO does, ignoring case.
         Default Public ReadOnly Property Item(ByVal index As Object) As Field
             Get
-                If TypeOf index Is String Then
-                    Item = list.First(Function(f) String.Equals(f.Name, index, StringComparison.OrdinalIgnoreCase))
-                Else
-                    Item = list(CInt(index))
-                End If
+                If TypeOf index Is String Then Return list.Find(Function(f) String.Equals(f.Name, index, StringComparison.OrdinalIgnoreCase))
+                Item = list(index)
             End Get
         End Property
     End Class
 
     Public Class Field
-        Private ReadOnly recordset As Recordset
-        Private ReadOnly ordinal As Integer
-        Public ReadOnly Property Name As String
-
-        Friend Sub New(ByVal recordset As Recordset, ByVal name As String, ByVal ordinal As Integer)
-            Me.recordset = recordset
-            Me.Name = name
-            Me.ordinal = ordinal
-        End Sub
+        Public Property Name As String
+        Friend Recordset As Recordset
+        Friend Ordinal As Integer
 
         Public Property Value As Object
             Get
-                Value = recordset.Records(recordset.Position)(ordinal)
+                Value = Recordset.Records(Recordset.Position)(Ordinal)
             End Get
             Set(ByVal value As Object)
-                recordset.Records(recordset.Position)(ordinal) = value
+                Recordset.Records(Recordset.Position)(Ordinal) = value
             End Set
         End Property
     End Class

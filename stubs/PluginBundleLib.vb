@@ -1,9 +1,5 @@
-' Stand-in for the plug-in bundle library (PluginBundleLib), which no registry serves. It reads a
-' folder of bundles, every *.xml file in it one bundle, laid out as in example/bundles/sample.xml:
-' <bundle> holds <code id file major minor patch> elements, each with its <plugin id name description
-' taskByLooping loopsPerTask minimumLoopCount defaultLoopCount maximumLoopCount> elements, each with a
-' <memory space fixedLength lengthPerLoop modulo offset xyLink> for X, Y, GlobalX and GlobalY; and
-' <module type X Y GlobalX GlobalY> elements giving the size of each memory space of a module type.
+' Stand-in for the plug-in bundle library (PluginBundleLib), which no registry serves. It reads a folder of
+' bundles, every *.xml file in it one bundle, laid out as in example/bundles/sample.xml; a number left out is 0.
 Imports System.IO
 
 Namespace PluginBundleLib
@@ -18,31 +14,22 @@ Namespace PluginBundleLib
             Next
         End Sub
 
-        Friend Function Plugin(ByVal pluginId As Integer) As XElement
-            Plugin = bundles.Descendants("plugin").FirstOrDefault(Function(p) CInt(p.@id) = pluginId)
-            If Plugin Is Nothing Then Throw New ArgumentException("Unknown plug-in id " & pluginId)
-        End Function
-
-        Private Function Code(ByVal codeId As Integer) As XElement
-            Code = bundles.Elements("code").FirstOrDefault(Function(c) CInt(c.@id) = codeId)
-            If Code Is Nothing Then Throw New ArgumentException("Unknown code id " & codeId)
-        End Function
-
-        Friend Function ModuleSizes(ByVal moduleType As Integer) As XElement
-            ModuleSizes = bundles.Elements("module").FirstOrDefault(Function(m) CInt(m.@type) = moduleType)
-            If ModuleSizes Is Nothing Then Throw New ArgumentException("Unknown module type " & moduleType)
+        ' The plugin, code or module element whose key attribute has the value given; throws when there is none.
+        Friend Function Find(ByVal kind As String, ByVal key As String, ByVal value As Integer) As XElement
+            Find = bundles.Descendants(kind).FirstOrDefault(Function(e) CInt(e.Attribute(key)) = value)
+            If Find Is Nothing Then Throw New ArgumentException("Unknown " & kind & " " & key & " " & value)
         End Function
 
         Public Function GetFileName(ByVal pluginId As Integer) As String
-            GetFileName = Plugin(pluginId).Parent.@file
+            GetFileName = Find("plugin", "id", pluginId).Parent.@file
         End Function
 
         Public Function GetCodeId(ByVal pluginId As Integer) As Integer
-            GetCodeId = CInt(Plugin(pluginId).Parent.@id)
+            GetCodeId = CInt(Find("plugin", "id", pluginId).Parent.@id)
         End Function
 
         Public Sub GetCodeVersion(ByVal codeId As Integer, ByRef major As Integer, ByRef minor As Integer, ByRef patch As Integer)
-            Dim c = Code(codeId)
+            Dim c = Find("code", "id", codeId)
             major = CInt(c.@major)
             minor = CInt(c.@minor)
             patch = CInt(c.@patch)
@@ -50,10 +37,9 @@ Namespace PluginBundleLib
 
         Public Function GetPluginDescriptions() As DataTable
             Dim table As New DataTable("PluginDescriptions")
-            table.Columns.Add("PluginId", GetType(Integer))
-            table.Columns.Add("CodeId", GetType(Integer))
-            table.Columns.Add("Name", GetType(String))
-            table.Columns.Add("Description", GetType(String))
+            For Each column In {"PluginId", "CodeId", "Name", "Description"}
+                table.Columns.Add(column, If(column.EndsWith("Id"), GetType(Integer), GetType(String)))
+            Next
             For Each p In bundles.Descendants("plugin")
                 table.Rows.Add(CInt(p.@id), CInt(p.Parent.@id), p.@name, p.@description)
             Next
@@ -62,8 +48,8 @@ Namespace PluginBundleLib
 
         Public Sub GetPluginAttributes(ByVal pluginId As Integer, ByRef taskByLooping As Boolean, ByRef loopsPerTask As Integer,
                                        ByRef minimumLoopCount As Integer, ByRef defaultLoopCount As Integer, ByRef maximumLoopCount As Long)
-            Dim p = Plugin(pluginId)
-            taskByLooping = CBool(p.@taskByLooping)
+            Dim p = Find("plugin", "id", pluginId)
+            taskByLooping = p.@taskByLooping = "true"
             loopsPerTask = CInt(p.@loopsPerTask)
             minimumLoopCount = CInt(p.@minimumLoopCount)
             defaultLoopCount = CInt(p.@defaultLoopCount)
@@ -72,10 +58,10 @@ Namespace PluginBundleLib
 
         ' Length = fixed length + length per loop × loop count; modulo, offset and xyLink as the bundle gives them.
         Friend Function MemoryUsage(ByVal pluginId As Integer, ByVal space As String, ByVal loopCount As Integer, ByRef modulo As Integer, ByRef offset As Integer, ByRef xyLink As Boolean) As Integer
-            Dim m = Plugin(pluginId).Elements("memory").First(Function(e) e.@space = space)
+            Dim m = Find("plugin", "id", pluginId).Elements("memory").First(Function(e) e.@space = space)
             modulo = CInt(m.@modulo)
             offset = CInt(m.@offset)
-            xyLink = CBool(m.@xyLink)
+            xyLink = m.@xyLink = "true"
             MemoryUsage = CInt(m.@fixedLength) + CInt(m.@lengthPerLoop) * loopCount
         End Function
 
@@ -106,12 +92,12 @@ Namespace PluginBundleLib
 
         Public Sub New(ByVal folder As String, ByVal moduleType As Integer)
             bundles = New BundleCollection(folder)
-            moduleSizes = bundles.ModuleSizes(moduleType)
+            moduleSizes = bundles.Find("module", "type", moduleType)
         End Sub
 
         Public Sub Add(ByVal allocationId As Integer, ByVal pluginId As Integer, ByVal loopCount As Integer)
             If allocations.Any(Function(a) a(0) = allocationId) Then Throw New ArgumentException("Allocation id " & allocationId & " is in use")
-            Dim p = bundles.Plugin(pluginId)
+            Dim p = bundles.Find("plugin", "id", pluginId)
             If loopCount < CInt(p.@minimumLoopCount) OrElse loopCount > CLng(p.@maximumLoopCount) Then
                 Throw New ArgumentException("Loop count " & loopCount & " outside " & p.@minimumLoopCount & ".." & p.@maximumLoopCount)
             End If

@@ -9,15 +9,11 @@ Public Class BundleManagerTests
     End Sub
 
     <Fact>
-    Public Sub InitializeOnAMissingFolderThrows()
-        Assert.Throws(Of DirectoryNotFoundException)(Function() manager.Initialize(Path.Combine(Path.GetTempPath(), "no such bundles")))
-    End Sub
-
-    <Fact>
     Public Sub GetFileNameGivesTheCodeFileAndItsId()
         Dim codeId As Integer
         Assert.Equal("b.dsp", manager.GetFileName(20, codeId))
         Assert.Equal(2, codeId)
+        Assert.Throws(Of DirectoryNotFoundException)(Function() manager.Initialize(Path.Combine(Path.GetTempPath(), "no such bundles")))
     End Sub
 
     <Fact>
@@ -35,7 +31,7 @@ Public Class BundleManagerTests
             read.Add(rs.Fields("PluginId").Value & " " & rs.Fields("Name").Value & ": " & rs.Fields("Description").Value)
             rs.MoveNext()
         Loop
-        Assert.Equal({"10 Gain: Sets the level", "11 Mix: Mixes two inputs", "20 Echo: Repeats the input"}, read)
+        Assert.Equal({"10 Gain: Level", "20 Echo: Repeats"}, read)
     End Sub
 
     <Fact>
@@ -43,8 +39,8 @@ Public Class BundleManagerTests
         Dim taskByLooping As Boolean, loopsPerTask, maximumLoopCount As Integer
         Assert.True(manager.GetPluginAttributes(10, taskByLooping, loopsPerTask, maximumLoopCount))
         Assert.Equal((True, 4, 32767), (taskByLooping, loopsPerTask, maximumLoopCount))
-        Assert.True(manager.GetPluginAttributes(11, taskByLooping, loopsPerTask, maximumLoopCount))
-        Assert.Equal((False, 1, 500), (taskByLooping, loopsPerTask, maximumLoopCount))
+        Assert.True(manager.GetPluginAttributes(20, taskByLooping, loopsPerTask, maximumLoopCount))
+        Assert.Equal((False, 1, 8), (taskByLooping, loopsPerTask, maximumLoopCount))
     End Sub
 
     <Fact>

@@ -7,7 +7,6 @@ Imports PluginBundleInteropControl
 Public Class ControlTests
     Private ReadOnly log As New List(Of String)
 
-    ' Lets the queued window messages run.
     Private Shared Sub Settle()
         For i = 1 To 5
             Application.DoEvents()
@@ -83,28 +82,17 @@ Public Class ControlTests
     End Sub
 
     <Fact>
-    Public Sub FocusLeavingForAnotherWindowRunsLeaveAndValidationOnce()
+    Public Sub LostFocusRunsLeaveAndValidationOnceWhereverFocusGoes()
         Using form As New Form(), other As New Form()
             Dim control = Host(form)
-            control.Select()
-            Settle()
-            log.Clear()
-            other.Show()
-            Settle()
-            Assert.Equal({"Leave", "Validating", "Validated"}, log)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub AMoveInsideTheContainerRunsLeaveAndValidationOnce()
-        Using form As New Form()
-            Dim control = Host(form)
-            control.Select()
-            Settle()
-            log.Clear()
-            form.Controls(0).Focus()
-            Settle()
-            Assert.Equal({"Leave", "Validating", "Validated"}, log)
+            For Each moveFocus As Action In {Sub() form.Controls(0).Focus(), Sub() other.Show()}
+                control.Select()
+                Settle()
+                log.Clear()
+                moveFocus()
+                Settle()
+                Assert.Equal({"Leave", "Validating", "Validated"}, log)
+            Next
         End Using
     End Sub
 

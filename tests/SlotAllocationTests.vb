@@ -18,7 +18,7 @@ Public Class SlotAllocationTests
     <Fact>
     Public Sub AddPlacesPluginsAndARefusalKeepsTheReason()
         Assert.True(slots.Add(1, 10, 3))
-        Assert.False(slots.Add(1, 11, 1))
+        Assert.False(slots.Add(1, 20, 2))
         Assert.Contains("in use", slots.LastErrorMessage)
         Assert.False(slots.Add(2, 99, 1))
         Assert.Contains("99", slots.LastErrorMessage)
@@ -33,7 +33,7 @@ Public Class SlotAllocationTests
     <Fact>
     Public Sub DeleteAndDeleteAllRemoveAllocations()
         slots.Add(1, 10, 1)
-        slots.Add(2, 11, 1)
+        slots.Add(2, 10, 1)
         slots.Add(3, 20, 2)
         slots.Delete(2)
         Assert.Equal({1, 3}, Walk())
