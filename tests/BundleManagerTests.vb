@@ -9,7 +9,7 @@ Public Class BundleManagerTests
     End Sub
 
     <Fact>
-    Public Sub GetFileNameGivesTheCodeFileAndItsId()
+    Public Sub InitializeOpensTheFolderThatGetFileNameReads()
         Dim codeId As Integer
         Assert.Equal("b.dsp", manager.GetFileName(20, codeId))
         Assert.Equal(2, codeId)
