@@ -161,7 +161,7 @@ Public Class BundleManager
                 ' control, so Enter is not raised again while the control is active.
                 OnEnter(New EventArgs())
             End If
-        ElseIf m.Msg = 2 AndAlso Not IsDisposed AndAlso Not Disposing Then
+        ElseIf m.Msg = 2 AndAlso Not IsDisposed AndAlso Not Disposing AndAlso Not RecreatingHandle Then
             ' A windows message of 2 indicates that the control is being destroyed.
             Dispose()
         End If

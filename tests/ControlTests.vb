@@ -126,7 +126,7 @@ Public Class ControlTests
             control.Focus()
             Settle()
             Assert.Contains("Enter", log)
-            form.ShowInTaskbar = False
+            GetType(Control).GetMethod("DestroyHandle", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(control, Nothing)
             Settle()
             Assert.True(control.IsDisposed)
         End Using
