@@ -197,7 +197,7 @@ Public Class BundleManager
                 ' If validation is cancelled, focus returns to the active child and Validated is
                 ' not raised.
                 ActiveControl.Focus()
-            Else
+            ElseIf Not args.Cancel Then
                 OnValidated(e)
             End If
         End If

@@ -116,6 +116,13 @@ Public Class ControlTests
             Settle()
             Assert.DoesNotContain("Validated", log)
             Assert.True(inner.Focused)
+            control.Controls.Clear()
+            control.Select()
+            Settle()
+            log.Clear()
+            other.Focus()
+            Settle()
+            Assert.Equal({"Leave", "Validating"}, log)
         End Using
     End Sub
 
