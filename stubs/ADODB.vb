@@ -34,12 +34,6 @@ Namespace ADODB
                 EOF = Position >= Records.Count
             End Get
         End Property
-
-        Public ReadOnly Property RecordCount As Integer
-            Get
-                RecordCount = Records.Count
-            End Get
-        End Property
     End Class
 
     Public Class Fields
