@@ -215,12 +215,12 @@ Public Class BundleManager
     End Property
 
     ''' <summary>
-    ''' Until this runs, bundleManager is Nothing, and every wrapper below fails into lastError.
+    ''' Until this runs, bundles is Nothing, and every wrapper below fails into lastError.
     ''' Exceptions from the BundleCollection constructor are not caught here, so they reach the
     ''' caller instead of producing a False result.
     ''' </summary>
     Public Function Initialize(ByRef bundleFolder As String) As Boolean
-        bundleManager = New BundleCollection(bundleFolder)
+        bundles = New BundleCollection(bundleFolder)
         Initialize = True
     End Function
 
@@ -233,20 +233,20 @@ Public Class BundleManager
         Dim values(3) As Integer
 
         Try
-            GetFileName = bundleManager.GetFileName(pluginId)
+            GetFileName = bundles.GetFileName(pluginId)
         Catch ex As Exception
             GetFileName = ""
             lastError = "Error getting filename - " & ex.Message
         End Try
 
         Try
-            codeId = bundleManager.GetCodeId(pluginId)
+            codeId = bundles.GetCodeId(pluginId)
         Catch ex As Exception
             lastError = "Error getting codeId - " & ex.Message
         End Try
 
         Try
-            codeId = bundleManager.GetCodeId(pluginId)
+            codeId = bundles.GetCodeId(pluginId)
         Catch ex As Exception
             lastError = "Error getting codeId - " & ex.Message
         End Try
@@ -261,7 +261,7 @@ Public Class BundleManager
         GetCodeVersion = False
 
         Try
-            bundleManager.GetCodeVersion(codeId, majorVersion, minorVersion, patchVersion)
+            bundles.GetCodeVersion(codeId, majorVersion, minorVersion, patchVersion)
             GetCodeVersion = True
         Catch ex As Exception
             majorVersion = -1
@@ -279,7 +279,7 @@ Public Class BundleManager
         Dim dt As DataTable
 
         Try
-            dt = bundleManager.GetPluginDescriptions()
+            dt = bundles.GetPluginDescriptions()
             GetPluginDescriptions = Ds2Rs.Ds2Rs.DataTableToRecordSet(dt)
         Catch ex As Exception
             lastError = "Error in GetPluginDescriptions - " & ex.Message
@@ -292,7 +292,7 @@ Public Class BundleManager
         Try
             ' The two Integer outputs between loopsPerTask and the limit are thrown away. Only
             ' taskByLooping, loopsPerTask and the capped limit reach the caller.
-            bundleManager.GetPluginAttributes(pluginId, taskByLooping, loopsPerTask, dontcare, dontcareToo, temp)
+            bundles.GetPluginAttributes(pluginId, taskByLooping, loopsPerTask, dontcare, dontcareToo, temp)
             ' Values above Short.MaxValue are capped, so callers never get more than 32767. For
             ' example, a library value of 40000 comes back as 32767, and 500 passes through
             ' unchanged.
@@ -315,7 +315,7 @@ Public Class BundleManager
     ''' </summary>
     Public Function GetPluginXMemoryUsage(ByVal pluginId As Integer, ByVal loopCount As Integer, ByRef length As Integer, ByRef modulo As Integer, ByRef offset As Integer, ByRef xyLink As Boolean) As Boolean
         Try
-            bundleManager.GetPluginXMemoryUsage(pluginId, loopCount, length, modulo, offset, xyLink)
+            bundles.GetPluginXMemoryUsage(pluginId, loopCount, length, modulo, offset, xyLink)
             GetPluginXMemoryUsage = True
         Catch ex As Exception
             GetPluginXMemoryUsage = False
@@ -324,7 +324,7 @@ Public Class BundleManager
     End Function
     Public Function GetPluginYMemoryUsage(ByVal pluginId As Integer, ByVal loopCount As Integer, ByRef length As Integer, ByRef modulo As Integer, ByRef offset As Integer, ByRef xyLink As Boolean) As Boolean
         Try
-            bundleManager.GetPluginYMemoryUsage(pluginId, loopCount, length, modulo, offset, xyLink)
+            bundles.GetPluginYMemoryUsage(pluginId, loopCount, length, modulo, offset, xyLink)
             GetPluginYMemoryUsage = True
         Catch ex As Exception
             GetPluginYMemoryUsage = False
@@ -334,7 +334,7 @@ Public Class BundleManager
 
     Public Function GetPluginGlobalXMemoryUsage(ByVal pluginId As Integer, ByVal loopCount As Integer, ByRef length As Integer, ByRef modulo As Integer, ByRef offset As Integer, ByRef xyLink As Boolean) As Boolean
         Try
-            bundleManager.GetPluginGlobalXMemoryUsage(pluginId, loopCount, length, modulo, offset, xyLink)
+            bundles.GetPluginGlobalXMemoryUsage(pluginId, loopCount, length, modulo, offset, xyLink)
             GetPluginGlobalXMemoryUsage = True
         Catch ex As Exception
             GetPluginGlobalXMemoryUsage = False
@@ -343,7 +343,7 @@ Public Class BundleManager
     End Function
     Public Function GetPluginGlobalYMemoryUsage(ByVal pluginId As Integer, ByVal loopCount As Integer, ByRef length As Integer, ByRef modulo As Integer, ByRef offset As Integer, ByRef xyLink As Boolean) As Boolean
         Try
-            bundleManager.GetPluginGlobalYMemoryUsage(pluginId, loopCount, length, modulo, offset, xyLink)
+            bundles.GetPluginGlobalYMemoryUsage(pluginId, loopCount, length, modulo, offset, xyLink)
             GetPluginGlobalYMemoryUsage = True
         Catch ex As Exception
             GetPluginGlobalYMemoryUsage = False
@@ -353,6 +353,6 @@ Public Class BundleManager
 
 #End Region
 
-    Private bundleManager As BundleCollection
+    Private bundles As BundleCollection
     Private lastError As String
 End Class
