@@ -230,19 +230,11 @@ Public Class BundleManager
     ''' codeId keeps the value the caller passed in.
     ''' </summary>
     Public Function GetFileName(ByVal pluginId As Integer, ByRef codeId As Integer) As String
-        Dim values(3) As Integer
-
         Try
             GetFileName = bundles.GetFileName(pluginId)
         Catch ex As Exception
             GetFileName = ""
             lastError = "Error getting filename - " & ex.Message
-        End Try
-
-        Try
-            codeId = bundles.GetCodeId(pluginId)
-        Catch ex As Exception
-            lastError = "Error getting codeId - " & ex.Message
         End Try
 
         Try
