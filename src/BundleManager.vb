@@ -279,19 +279,19 @@ Public Class BundleManager
     End Function
 
     Public Function GetPluginAttributes(ByVal pluginId As Integer, ByRef taskByLooping As Boolean, ByRef loopsPerTask As Integer, ByRef maximumLoopCount As Integer) As Boolean
-        Dim temp As Long
+        Dim uncappedMaximum As Long
         Dim dontcare, dontcareToo As Integer
         Try
             ' The two Integer outputs between loopsPerTask and the limit are thrown away. Only
             ' taskByLooping, loopsPerTask and the capped limit reach the caller.
-            bundles.GetPluginAttributes(pluginId, taskByLooping, loopsPerTask, dontcare, dontcareToo, temp)
+            bundles.GetPluginAttributes(pluginId, taskByLooping, loopsPerTask, dontcare, dontcareToo, uncappedMaximum)
             ' Values above Short.MaxValue are capped, so callers never get more than 32767. For
             ' example, a library value of 40000 comes back as 32767, and 500 passes through
             ' unchanged.
-            If temp > Short.MaxValue Then
+            If uncappedMaximum > Short.MaxValue Then
                 maximumLoopCount = Short.MaxValue
             Else
-                maximumLoopCount = CInt(temp)
+                maximumLoopCount = CInt(uncappedMaximum)
             End If
 
             GetPluginAttributes = True
