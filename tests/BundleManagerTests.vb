@@ -1,6 +1,6 @@
 Imports PluginBundleInteropControl
 
-' Jobs 6 to 12: the BundleManager wrappers over a bundle folder, called as a COM client calls them.
+' The BundleManager wrappers over a bundle folder, called as a COM client calls them.
 Public Class BundleManagerTests
     Private ReadOnly manager As New BundleManager()
 

@@ -3,7 +3,7 @@ Imports System.Runtime.InteropServices
 Imports Microsoft.Win32
 Imports PluginBundleInteropControl
 
-' Jobs 1 to 5: BundleManager as an ActiveX control in its container, here a Form under xvfb.
+' BundleManager as an ActiveX control in its container, here a Form under xvfb.
 Public Class ControlTests
     Private ReadOnly log As New List(Of String)
 

@@ -1,4 +1,4 @@
-' Jobs 13 to 16: SlotAllocation made and called as a COM client does, late bound.
+' SlotAllocation made and called as a COM client does, late bound.
 Public Class SlotAllocationTests
     Private ReadOnly folder As String = MakeBundleFolder()
     Private ReadOnly slots As Object = CreateObject("PluginBundleInteropControl.SlotAllocation")
